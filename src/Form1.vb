@@ -617,7 +617,7 @@ Public Class Form1
                 Dim lenCont2 As Integer = lenDatos0 And 127 ' Número de bytes restantes
                 lenDatos0 = Val("&H" + emv.Substring(finTAG, lenCont2 * 2)) ' Redefine el numero de bytes que indica la longitud
                 byteA_LEN = byteA_LEN + emv.Substring(finTAG, lenCont2 * 2)
-                start = finTAG + lenCont2 * 2
+                start = finTAG + lenCont2 * 2 - 2 ' Queda en el último byte de la longitud, como en la forma corta
             End If
 
             ' 4. Lee zona de datos de la EMV
