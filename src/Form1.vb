@@ -124,6 +124,10 @@ Public Class Form1
                 ' se divide el renglón en un arreglo cuyo primer elemento es el nombre del parámetro y
                 ' el segundo es el valor de éste, finalmente se guardará uno en cada variable
                 Dim aRenglon() As String = Split(sRenglon.Trim, "|")
+                If aRenglon.Length < 2 Then
+                    sError = "Falta el separador | en el renglón " & sRenglon
+                    Return False
+                End If
                 If aRenglon(0).ToUpper().Equals("PINPAD_TYPE") Then
                     sPPType = aRenglon(1)
                 ElseIf aRenglon(0).ToUpper().Equals("PORT") Then
@@ -187,7 +191,8 @@ Public Class Form1
     ''' <summary>
     ''' Each step runs only if the one before it succeeded. A failure logs its own code (E0007 to
     ''' E0012) and sets sError for the caller. True means the exchange with the pinpad and the bank
-    ''' finished, not that the payment was approved. A bank decline still returns True.
+    ''' finished, not that the payment was approved. A bank decline still returns True, and so does
+    ''' a failure to end the transaction or release the pinpad, which comes after the bank's answer.
     ''' </summary>
     Function RealizaTransaccionVx810(ByRef tConexion As Hashtable, ByRef tTransaccion As Hashtable, ByRef tRespuesta As Hashtable, ByRef sError As String) As Boolean
         ' Esta función hace todo el flujo de una transacción, pasos:
@@ -238,14 +243,14 @@ Public Class Form1
                             Catch exLibera As Exception
                                 ' Nos llega aquí si no se pudo liberar el Pinpad
                                 Me.registraError("E0007", "Error al liberar el dispositivo: " & exLibera.Message)
-                                bError = True
+                                ' The bank already answered, so bError stays False and the answer is still saved.
                                 sError = "Error al comunicarse con el pinpad al liberar el dispositivo."
                             End Try
 
                         Catch exFinaliza As Exception
                             ' Nos llega aquí si no se pudo finalizar la transacción
                             Me.registraError("E0008", "Falla al terminar la transacción: " & exFinaliza.Message)
-                            bError = True
+                            ' The bank already answered, so bError stays False and the answer is still saved.
                             sError = "Error al comunicarse con el pinpad al terminar la transacción."
                         End Try
 
@@ -330,14 +335,14 @@ Public Class Form1
                             Catch exLibera As Exception
                                 ' Nos llega aquí si no se pudo liberar el Pinpad
                                 Me.registraError("E0013", "Error al liberar el dispositivo: " & exLibera.Message)
-                                bError = True
+                                ' The bank already answered, so bError stays False and the answer is still saved.
                                 sError = "Error al comunicarse con el pinpad al liberar el dispositivo."
                             End Try
 
                         Catch exFinaliza As Exception
                             ' Nos llega aquí si no se pudo finalizar la transacción
                             Me.registraError("E0014", "Falla al terminar la transacción: " & exFinaliza.Message)
-                            bError = True
+                            ' The bank already answered, so bError stays False and the answer is still saved.
                             sError = "Error al comunicarse con el pinpad al terminar la transacción."
                         End Try
 
@@ -523,11 +528,11 @@ Public Class Form1
         Try
             My.Computer.FileSystem.WriteAllText(sRutaSalida, sRenglonRespuesta, False)
         Catch exEscribe As Exception
-            ' The full text that could not be written goes to the error log, so the transaction
-            ' data is kept there.
+            ' The full text that could not be written goes to the error log, and with sError to
+            ' the E0005 line that replaces it there, so the transaction data is kept.
             Me.registraError("E0019", "No se pudo escribir el archivo de salida " & sRutaSalida & Environment.NewLine & sRenglonRespuesta)
             bError = True
-            sError = "No se puede escribir el archivo de respuesta: " & sRutaSalida & " . Verifique que el nombre del archivo y ruta sean válidos y que el disco no esté lleno."
+            sError = "No se puede escribir el archivo de respuesta: " & sRutaSalida & " . Verifique que el nombre del archivo y ruta sean válidos y que el disco no esté lleno." & Environment.NewLine & sRenglonRespuesta
         End Try
 
         Return Not bError

@@ -80,6 +80,19 @@ Public Class Trabajos
     End Sub
 
     ''' <summary>
+    ''' A full disk after the charge: the answer that could not be saved stays in the log.
+    ''' </summary>
+    <Fact>
+    Sub VentaSinEspacioParaLaSalida()
+        Dim sCarpeta As String = NuevaCarpeta()
+        Corre(sCarpeta, {"PORT|pinpad.txt", "MODE|AUT"}, {"SERIAL_NUMBER|280-123-456", "EMV_TAGS|" & sEMV}, "entrada.txt", "/dev/full", "errores.log")
+        Dim aLog() As String = Lee(sCarpeta, "errores.log")
+        Assert.Contains("| E0005. Error al guardar la respuesta, pero sí se realizó la transacción: ", aLog(0))
+        Assert.Contains("PAYW_RESULT|A", aLog)
+        Assert.Contains("TAG_EMV|9F26 08 12345678ABCDEF01", aLog)
+    End Sub
+
+    ''' <summary>
     ''' The log holds only the latest error, whatever it held before.
     ''' </summary>
     <Theory>
