@@ -242,14 +242,14 @@ Public Class Form1
                                 pinpad.liberarDispositivo()
                             Catch exLibera As Exception
                                 ' Nos llega aquí si no se pudo liberar el Pinpad
-                                Me.registraError("E0007", "Error al liberar el dispositivo: " & exLibera.Message)
+                                Me.RegistraError("E0007", "Error al liberar el dispositivo: " & exLibera.Message)
                                 ' The bank already answered, so bError stays False and the answer is still saved.
                                 sError = "Error al comunicarse con el pinpad al liberar el dispositivo."
                             End Try
 
                         Catch exFinaliza As Exception
                             ' Nos llega aquí si no se pudo finalizar la transacción
-                            Me.registraError("E0008", "Falla al terminar la transacción: " & exFinaliza.Message)
+                            Me.RegistraError("E0008", "Falla al terminar la transacción: " & exFinaliza.Message)
                             ' The bank already answered, so bError stays False and the answer is still saved.
                             sError = "Error al comunicarse con el pinpad al terminar la transacción."
                         End Try
@@ -257,28 +257,28 @@ Public Class Form1
 
                     Catch exProcesa As Exception
                         ' Nos llega aquí si ocurre un error en la comunicación con el servidor
-                        Me.registraError("E0009", "Error al procesar la transacción: " & exProcesa.Message)
+                        Me.RegistraError("E0009", "Error al procesar la transacción: " & exProcesa.Message)
                         bError = True
                         sError = "Error al comunicarse con Banorte."
                     End Try
 
                 Catch exInicia As Exception
                     ' Nos llega aquí si no se pudo iniciar la transacción
-                    Me.registraError("E0010", "Falla al iniciar la transacción: " & exInicia.Message)
+                    Me.RegistraError("E0010", "Falla al iniciar la transacción: " & exInicia.Message)
                     bError = True
                     sError = "Error al comunicarse con el pinpad al iniciar la transacción."
                 End Try
 
             Catch exObtenerInformacion As Exception
                 ' Aquí nos llega si no se pudo obtener la información del pinpad
-                Me.registraError("E0011", "Falla al obtener la información del pinpad: " & exObtenerInformacion.Message)
+                Me.RegistraError("E0011", "Falla al obtener la información del pinpad: " & exObtenerInformacion.Message)
                 bError = True
                 sError = "Error al comunicarse con el pinpad al obtener información."
             End Try
 
         Catch exPinpad As Exception
             ' Nos llega aquí si no encontró el pinpad conectado
-            Me.registraError("E0012", "Error al preparar el dispositivo: " & exPinpad.Message)
+            Me.RegistraError("E0012", "Error al preparar el dispositivo: " & exPinpad.Message)
             bError = True
             sError = "Error al comunicarse con el pinpad."
         End Try
@@ -334,14 +334,14 @@ Public Class Form1
                                 pinpad.liberarDispositivo()
                             Catch exLibera As Exception
                                 ' Nos llega aquí si no se pudo liberar el Pinpad
-                                Me.registraError("E0013", "Error al liberar el dispositivo: " & exLibera.Message)
+                                Me.RegistraError("E0013", "Error al liberar el dispositivo: " & exLibera.Message)
                                 ' The bank already answered, so bError stays False and the answer is still saved.
                                 sError = "Error al comunicarse con el pinpad al liberar el dispositivo."
                             End Try
 
                         Catch exFinaliza As Exception
                             ' Nos llega aquí si no se pudo finalizar la transacción
-                            Me.registraError("E0014", "Falla al terminar la transacción: " & exFinaliza.Message)
+                            Me.RegistraError("E0014", "Falla al terminar la transacción: " & exFinaliza.Message)
                             ' The bank already answered, so bError stays False and the answer is still saved.
                             sError = "Error al comunicarse con el pinpad al terminar la transacción."
                         End Try
@@ -349,28 +349,28 @@ Public Class Form1
 
                     Catch exProcesa As Exception
                         ' Nos llega aquí si ocurre un error en la comunicación con el servidor
-                        Me.registraError("E0015", "Error al procesar la transacción: " & exProcesa.Message)
+                        Me.RegistraError("E0015", "Error al procesar la transacción: " & exProcesa.Message)
                         bError = True
                         sError = "Error al comunicarse con Banorte. Verificar que se tenga acceso por Internet"
                     End Try
 
                 Catch exInicia As Exception
                     ' Nos llega aquí si no se pudo iniciar la transacción
-                    Me.registraError("E0016", "Falla al iniciar la transacción: " & exInicia.Message)
+                    Me.RegistraError("E0016", "Falla al iniciar la transacción: " & exInicia.Message)
                     bError = True
                     sError = "Error al comunicarse con el pinpad al iniciar la transacción."
                 End Try
 
             Catch exObtenerInformacion As Exception
                 ' Aquí nos llega si no se pudo obtener la información del pinpad
-                Me.registraError("E0017", "Falla al obtener la información del pinpad: " & exObtenerInformacion.Message)
+                Me.RegistraError("E0017", "Falla al obtener la información del pinpad: " & exObtenerInformacion.Message)
                 bError = True
                 sError = "Error al comunicarse con el pinpad. Verificar los parámetros de conexión y que esté correctamente conectado a la computadora."
             End Try
 
         Catch exPinpad As Exception
             ' Nos llega aquí si no encontró el pinpad conectado
-            Me.registraError("E0018", "Error al preparar el dispositivo: " & exPinpad.Message)
+            Me.RegistraError("E0018", "Error al preparar el dispositivo: " & exPinpad.Message)
             bError = True
             sError = "Error al comunicarse con el pinpad.  Verificar que el driver esté instalado correctamente y operando."
         End Try
@@ -530,7 +530,7 @@ Public Class Form1
         Catch exEscribe As Exception
             ' The full text that could not be written goes to the error log, and with sError to
             ' the E0005 line that replaces it there, so the transaction data is kept.
-            Me.registraError("E0019", "No se pudo escribir el archivo de salida " & sRutaSalida & Environment.NewLine & sRenglonRespuesta)
+            Me.RegistraError("E0019", "No se pudo escribir el archivo de salida " & sRutaSalida & Environment.NewLine & sRenglonRespuesta)
             bError = True
             sError = "No se puede escribir el archivo de respuesta: " & sRutaSalida & " . Verifique que el nombre del archivo y ruta sean válidos y que el disco no esté lleno." & Environment.NewLine & sRenglonRespuesta
         End Try
