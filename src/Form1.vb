@@ -577,19 +577,19 @@ Public Class Form1
         Dim sEMV As String = ""
         Dim start As Integer = 0
         Dim finTAG As Integer = 0
-        Dim lenDatos As Integer = 0
+        Dim inicioDatos As Integer = 0
 
         While start < emv.Length
             ' 1. Lee zona TAG, pasa de hexadecimal a numero entero
             Dim byteA As Byte = Val("&H" + emv.Substring(start, 2)) ' Un byte en decimal, 12 bytes siguientes son los ultimos
 
             Dim byteB As Byte
-            Dim lenDatos0 As Integer
-            Dim byteA_TAG, byteA_LEN, byteA_VAL As String
+            Dim lenDatos As Integer
+            Dim sTag, sLongitud, sValor As String
 
             ' 2. Terminar la zona TAG identificando cual es el último byte de la zona TAG
             If byteA < 31 Then ' revisar si el TAG fut extendido, mas que 31 = 1 TAG y 31 = último TAG
-                byteA_TAG = emv.Substring(start, 2)
+                sTag = emv.Substring(start, 2)
             Else
                 finTAG = start ' Si el TAG no fue extendido, 31 es un ultimo TAG
                 ' A first tag byte whose low five bits are all set (mask 31, as with 9F) means
@@ -602,59 +602,58 @@ Public Class Form1
                     Loop While (byteB And 128) = 128
 
                     ' Parsea los bytes de la zona TAG en renglon
-                    byteA_TAG = emv.Substring(start, (finTAG - start) + 2)
+                    sTag = emv.Substring(start, (finTAG - start) + 2)
                 Else ' TAG de 1 BYTE
-                    byteA_TAG = emv.Substring(start, 2)
+                    sTag = emv.Substring(start, 2)
                     ' Siguiente byte
                 End If
             End If
 
             ' 3. Lee zona longitud del TAG EMV
             start = finTAG + 2
-            lenDatos0 = Val("&H" + emv.Substring(start, 2)) ' Indica la longitud normal
-            byteA_LEN = emv.Substring(start, 2)
+            lenDatos = Val("&H" + emv.Substring(start, 2)) ' Indica la longitud normal
+            sLongitud = emv.Substring(start, 2)
 
-            If lenDatos0 >= 128 Then
+            If lenDatos >= 128 Then
                 ' Condición para aplicar ALV
                 'si la longitud es 0XXX XXXX o 1XXX XXXX significa que usamos 1 byte y los 7 restantes digitos nos indican
                 ' el numero de bytes que siguen para determinar el tamano del campo
                 finTAG = start + 2
-                Dim lenCont2 As Integer = lenDatos0 And 127 ' Número de bytes restantes
-                lenDatos0 = Val("&H" + emv.Substring(finTAG, lenCont2 * 2)) ' Redefine el numero de bytes que indica la longitud
-                byteA_LEN = byteA_LEN + emv.Substring(finTAG, lenCont2 * 2)
-                start = finTAG + lenCont2 * 2 - 2 ' Queda en el último byte de la longitud, como en la forma corta
+                Dim bytesLongitud As Integer = lenDatos And 127 ' Número de bytes restantes
+                lenDatos = Val("&H" + emv.Substring(finTAG, bytesLongitud * 2)) ' Redefine el numero de bytes que indica la longitud
+                sLongitud = sLongitud + emv.Substring(finTAG, bytesLongitud * 2)
+                start = finTAG + bytesLongitud * 2 - 2 ' Queda en el último byte de la longitud, como en la forma corta
             End If
 
             ' 4. Lee zona de datos de la EMV
-            lenDatos = start + 2
+            inicioDatos = start + 2
             ' The value takes two hex characters per byte, so a length byte of 03 reads six
             ' characters.
-            Dim byteA_VAL0 As String = emv.Substring(lenDatos, lenDatos0 * 2)
-            byteA_VAL = byteA_VAL0
-            start = start + (2 + lenDatos0 * 2)
+            sValor = emv.Substring(inicioDatos, lenDatos * 2)
+            start = start + (2 + lenDatos * 2)
 
-            ' Si el byteA_TAG equals 5A entonces ocultar los primeros 12 digitos
-            If byteA_TAG.Equals("5A") AndAlso byteA_VAL.Length > 12 Then
-                byteA_VAL = "XXXXXXXXXXXX" & byteA_VAL.Substring(12)
+            ' Si el sTag equals 5A entonces ocultar los primeros 12 digitos
+            If sTag.Equals("5A") AndAlso sValor.Length > 12 Then
+                sValor = "XXXXXXXXXXXX" & sValor.Substring(12)
             End If
 
-            sEMV &= byteA_TAG & " " & byteA_LEN & " " & byteA_VAL & Environment.NewLine
+            sEMV &= sTag & " " & sLongitud & " " & sValor & Environment.NewLine
 
             ' Si TAG = 9F34, es un array de bytes; byte1 = XX, byte2 = XX, byte3 = 00 (último campo no se muestra); id verif = byte1
             ' si este equal a '5E','45','43','1E','05','03' entonces push "1" a PIN adenas si existe una previa
-            If byteA_TAG.Equals("9F34") Then
-                If (byteA_VAL.Substring(0, 2).Equals("03") Or byteA_VAL.Substring(0, 2).Equals("05") Or byteA_VAL.Substring(0, 2).Equals("1E") _
-                    Or byteA_VAL.Substring(0, 2).Equals("43") Or byteA_VAL.Substring(0, 2).Equals("45") Or byteA_VAL.Substring(0, 2).Equals("5E")) Then
+            If sTag.Equals("9F34") Then
+                If (sValor.Substring(0, 2).Equals("03") Or sValor.Substring(0, 2).Equals("05") Or sValor.Substring(0, 2).Equals("1E") _
+                    Or sValor.Substring(0, 2).Equals("43") Or sValor.Substring(0, 2).Equals("45") Or sValor.Substring(0, 2).Equals("5E")) Then
                     sPinVerif = "1"
                 Else
                     sPinVerif = "0"
                 End If
-            ElseIf byteA_TAG.Equals("4F") And String.IsNullOrWhiteSpace(sAID) Then
-                sAID = byteA_VAL
-            ElseIf byteA_TAG.Equals("9F12") And String.IsNullOrWhiteSpace(sAPN) Then
-                sAPN = AsciiToString(byteA_VAL)
-            ElseIf byteA_TAG.Equals("50") And String.IsNullOrWhiteSpace(sAL) Then
-                sAL = AsciiToString(byteA_VAL)
+            ElseIf sTag.Equals("4F") And String.IsNullOrWhiteSpace(sAID) Then
+                sAID = sValor
+            ElseIf sTag.Equals("9F12") And String.IsNullOrWhiteSpace(sAPN) Then
+                sAPN = AsciiToString(sValor)
+            ElseIf sTag.Equals("50") And String.IsNullOrWhiteSpace(sAL) Then
+                sAL = AsciiToString(sValor)
             End If
         End While
 
