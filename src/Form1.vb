@@ -1,6 +1,6 @@
 Imports Banorte.PinPad
 Public Class Form1
-    Dim sRutaLogErrorDefault As String = System.Environment.CurrentDirectory & "\\ini032701m.err"
+    Dim sRutaLogErrorDefault As String = System.Environment.CurrentDirectory & "\ini032701m.err"
     Dim sRutaLogError As String = sRutaLogErrorDefault ' Ruta (con el nombre del archivo) del log de errores
     ''' <summary>
     ''' Set by ExtraeParametros and read by GuardaRespuesta. It is a field because it must last
@@ -670,6 +670,6 @@ Public Class Form1
         For byteNum = 0 To sAscii.Length - 1 Step 2
             sCadena &= Convert.ToChar(Convert.ToUInt32(sAscii.Substring(byteNum, 2), 16)).ToString()
         Next
-        Return (sCadena)
+        Return sCadena
     End Function
 End Class
